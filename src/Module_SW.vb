@@ -114,4 +114,22 @@ Module Module_SW
         ' Negative halves go toward zero: -2.5 with I=0 gives -2.
         marume = Int(A * P + 0.5) / P
     End Function
+    '選択されているアイテムの数を返す(ドキュメントが無ければ0)
+    Function CkSelectEdge(ByVal swApp As SldWorks) As Integer
+        Dim swModel As ModelDoc2
+        swModel = swApp.ActiveDoc
+        If swModel Is Nothing Then
+            Return 0
+        End If
+        CkSelectEdge = swModel.SelectionManager.GetSelectedObjectCount2(-1)
+    End Function
+
+    '選択を解除する
+    Sub SetDisSel(ByVal swApp As SldWorks)
+        Dim swModel As ModelDoc2
+        swModel = swApp.ActiveDoc
+        If swModel IsNot Nothing Then
+            swModel.ClearSelection2(True)
+        End If
+    End Sub
 End Module
