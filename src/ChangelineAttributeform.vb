@@ -21,7 +21,7 @@ Public Class ChangelineAttributeform
     Friend WithEvents CheckBoxLayer As New CheckBoxEx With {.Name = "CheckBoxLayer", .Text = "レイヤー", .Location = New Point(12, 110)}
     Friend WithEvents ComboBoxLayer As New ComboBox With {.Name = "ComboBoxLayer", .Location = New Point(110, 108), .Size = New Size(160, 24), .DropDownStyle = ComboBoxStyle.DropDownList}
     Friend WithEvents ButtonOK As New ButtonEx With {.Name = "ButtonOK", .Text = "OK", .Location = New Point(105, 150), .Size = New Size(80, 26)}
-    Friend WithEvents ButtonCancel As New ButtonEx With {.Name = "ButtonCancel", .Text = "キャンセル", .Location = New Point(190, 150), .Size = New Size(80, 26)}
+    Friend WithEvents ButtonCancel As New ButtonEx With {.Name = "ButtonCancel", .Text = "キャンセル", .Location = New Point(190, 150), .Size = New Size(80, 26), .DialogResult = DialogResult.Cancel}
     Private ReadOnly ColorDialog1 As New ColorDialog
     Private swDraw As DrawingDoc
 
@@ -56,7 +56,6 @@ Public Class ChangelineAttributeform
             With ColorDialog1.Color
                 ButtonColor.BackColor = Color.FromArgb(255, GetColorObj(GetTentoSixTstr(.R) & GetTentoSixTstr(.G) & GetTentoSixTstr(.B)))
             End With
-            CheckBoxColor.Checked = True
         End If
     End Sub
 
@@ -85,11 +84,5 @@ Public Class ChangelineAttributeform
             Next
         End If
         DialogResult = DialogResult.OK
-        Close()
-    End Sub
-
-    Private Sub ButtonCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonCancel.Click
-        DialogResult = DialogResult.Cancel
-        Close()
     End Sub
 End Class

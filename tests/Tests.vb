@@ -173,6 +173,7 @@ Public Class LineAttributeTests
                     timer.Start()
                     form.ButtonColor.PerformClick()
                 End Using
+                form.CheckBoxColor.Checked = True
                 form.ComboBoxLineStyle.SelectedItem = "HIDDEN"
                 form.CheckBoxWidth.Checked = True
                 form.TextBoxWidth.Text = "0.354"
