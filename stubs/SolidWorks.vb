@@ -62,11 +62,17 @@ Namespace SolidWorks.Interop.sldworks
     End Class
 
     Public Class ModelDoc2
-        Public ReadOnly Property SelectionManager As Object = New SelectionMgr
+        Public ReadOnly Selection As New SelectionMgr
         Public ReadOnly Layers As New LayerMgr
 
+        Public ReadOnly Property SelectionManager As Object
+            Get
+                Return Selection
+            End Get
+        End Property
+
         Public Sub ClearSelection2(ByVal All As Boolean)
-            SelectionManager.Selected.Clear()
+            Selection.Selected.Clear()
         End Sub
 
         Public Function GetLayerManager() As Object
@@ -78,21 +84,15 @@ Namespace SolidWorks.Interop.sldworks
         Inherits ModelDoc2
 
         Public Sub SetLineColor(ByVal Color As Integer)
-            For Each item In SelectionManager.Selected
-                item.Color = Color
-            Next
+            Selection.Selected.ForEach(Sub(item) item.Color = Color)
         End Sub
 
         Public Sub SetLineStyle(ByVal StyleName As String)
-            For Each item In SelectionManager.Selected
-                item.Style = StyleName
-            Next
+            Selection.Selected.ForEach(Sub(item) item.Style = StyleName)
         End Sub
 
         Public Sub SetLineWidthCustom(ByVal Width As Double)
-            For Each item In SelectionManager.Selected
-                item.Width = Width
-            Next
+            Selection.Selected.ForEach(Sub(item) item.Width = Width)
         End Sub
     End Class
 

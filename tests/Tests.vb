@@ -142,7 +142,7 @@ Public Class LineAttributeTests
 
     Public Sub New()
         drawing.Layers.Names.AddRange({"0", "寸法", "外形"})
-        drawing.SelectionManager.Selected.AddRange({items(0), items(1)})
+        drawing.Selection.Selected.AddRange({items(0), items(1)})
         swApp.Document = drawing
         Ckit.swApplication = swApp
     End Sub
