@@ -114,6 +114,7 @@ Module Module_SW
         ' Negative halves go toward zero: -2.5 with I=0 gives -2.
         marume = Int(A * P + 0.5) / P
     End Function
+
     '選択されているアイテムの数を返す(ドキュメントが無ければ0)
     Function CkSelectEdge(ByVal swApp As SldWorks) As Integer
         Dim swModel As ModelDoc2
