@@ -85,4 +85,8 @@ Public Class ChangelineAttributeform
         End If
         DialogResult = DialogResult.OK
     End Sub
+
+    Private Sub ChangelineAttributeform_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Disposed
+        ColorDialog1.Dispose()
+    End Sub
 End Class

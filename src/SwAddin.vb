@@ -229,15 +229,18 @@ Public Class SwAddin
         ' does not apply.
         If LicCheck(False) = False Then
             MsgBox("ライセンスの取得ができないため実行できません。", vbExclamation, "ＣＡＤ便利ツール")
+            changelineattributeform.Dispose()
             Exit Sub
         End If
 
         ' A zero result stops with a prompt before the dialog opens.
         If CkSelectEdge(iSwApp) = 0 Then
             MsgBox("変更したい線やアノテーションなどを選択してから起動してください", vbOKOnly, TOOLNAME)
+            changelineattributeform.Dispose()
             Exit Sub
         End If
         changelineattributeform.ShowDialog()
+        changelineattributeform.Dispose()
         ' Runs after the dialog closes, whatever the user chose.
         SetDisSel(iSwApp)
     End Sub
