@@ -181,7 +181,7 @@ Public Class SwAddin
         Ckit.g_AddinMenuSW = 1   ' 登録するの意味
         ' The parent menu is shared with other tools. If "ライセンス返却" already exists there, the
         ' parent and licence items are not added again.
-        iWCount = CType(iSwApp.Frame().GetSubMenuCount(swDocumentTypes_e.swDocNONE, "コレクションキットR"), Integer) '// subMenuカウント
+        iWCount = iSwApp.Frame().GetSubMenuCount(swDocumentTypes_e.swDocNONE, "コレクションキットR") '// subMenuカウント
         If iWCount > 0 Then
             objTemp = iSwApp.Frame().GetSubMenus(swDocumentTypes_e.swDocNONE, "コレクションキットR")
             For iWmain = 0 To iWCount - 1
@@ -192,9 +192,9 @@ Public Class SwAddin
             Next iWmain
         End If
         If Ckit.g_AddinMenuSW = 1 Then
-            iSwApp.AddMenuItem3(0, addinID, "@コレクションキットR", -1, "", "", "コレクションキットR", "") '// 親メニューの登録
-            iSwApp.AddMenuItem3(0, addinID, "ライセンス返却@コレクションキットR", -1, "PririmexLHenkyaku", "", "コレクションキットR", "") '// ライセンス返却
-            iSwApp.AddMenuItem3(0, addinID, "残日数表示@コレクションキットR", -1, "PririmexLkcheck", "", "コレクションキットR", "") '// 期間表示
+            iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "@コレクションキットR", -1, "", "", "コレクションキットR", "") '// 親メニューの登録
+            iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ライセンス返却@コレクションキットR", -1, "PririmexLHenkyaku", "", "コレクションキットR", "") '// ライセンス返却
+            iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "残日数表示@コレクションキットR", -1, "PririmexLkcheck", "", "コレクションキットR", "") '// 期間表示
         End If
         Return True
 
@@ -205,7 +205,7 @@ Public Class SwAddin
 
         ' Only the drawing item is removed. The shared licence items added in ConnectToSW are not
         ' removed here.
-        iSwApp.RemoveMenu(CType(swDocumentTypes_e.swDocDRAWING, Integer), TOOLNAME & "@コレクションキットR", "")
+        iSwApp.RemoveMenu(swDocumentTypes_e.swDocDRAWING, TOOLNAME & "@コレクションキットR", "")
 
         ' The COM reference is released and collected before returning, so SolidWorks can unload
         ' the add-in.
