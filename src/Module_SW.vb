@@ -28,8 +28,6 @@ Module Module_SW
             ' layer stays unchanged.
             oObj.Layer = name
         Catch ex As Exception
-            Dim aa As String
-            aa = ex.ToString
         End Try
 
     End Sub
