@@ -134,7 +134,7 @@ Public Class JobTests
     End Sub
 End Class
 
-''' <summary>Job 5 behind the licence check: the selection helpers and the dialog.</summary>
+''' <summary>線属性一括変更 behind the licence check: the selection helpers and the dialog.</summary>
 Public Class LineAttributeTests
     Private ReadOnly swApp As New SldWorks("32.0.0")
     Private ReadOnly drawing As New DrawingDoc
