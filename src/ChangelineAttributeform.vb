@@ -53,9 +53,7 @@ Public Class ChangelineAttributeform
     Private Sub ButtonColor_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonColor.Click
         ColorDialog1.Color = ButtonColor.BackColor
         If ColorDialog1.ShowDialog(Me) = DialogResult.OK Then
-            With ColorDialog1.Color
-                ButtonColor.BackColor = Color.FromArgb(255, GetColorObj(GetTentoSixTstr(.R) & GetTentoSixTstr(.G) & GetTentoSixTstr(.B)))
-            End With
+            ButtonColor.BackColor = Color.FromArgb(255, ColorDialog1.Color)
         End If
     End Sub
 
